@@ -22,7 +22,7 @@ Public Class Node
         Page = Me
         Dim form As Node = Nothing
         For Each found As Match In Regex.Matches(source, "<([a-zA-Z]+)([^>]*)>")
-            Dim element As New Node(Me, found.Groups(1).Value, found.Value, form)
+            Dim element As New Node(Me, found.Groups(1).Value, found.Value)
             For Each attribute As Match In Regex.Matches(found.Groups(2).Value, "([\w-]+)(?:\s*=\s*(?:""([^""]*)""|'([^']*)'|([^\s""'>]+)))?")
                 element.Values(attribute.Groups(1).Value) = WebUtility.HtmlDecode(attribute.Groups(2).Value & attribute.Groups(3).Value & attribute.Groups(4).Value)
             Next
@@ -32,7 +32,7 @@ Public Class Node
         Next
     End Sub
 
-    Private Sub New(ByVal page As Node, ByVal tag As String, ByVal source As String, ByVal form As Node)
+    Private Sub New(ByVal page As Node, ByVal tag As String, ByVal source As String)
         Me.New(page.Browser, page.Url, "")
         Me.Page = page
         Me.Tag = tag

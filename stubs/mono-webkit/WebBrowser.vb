@@ -44,11 +44,12 @@ Public Class EngineProxy
         End If
         Dim called As IMethodCallMessage = CType(message, IMethodCallMessage)
         Dim method As MethodInfo = GetType(Engine).GetMethod(called.MethodName, CType(called.MethodSignature, Type()))
+        Dim returned As Type = CType(called.MethodBase, MethodInfo).ReturnType
         Dim result As Object = Nothing
         If method IsNot Nothing Then
             result = method.Invoke(Engine, called.Args)
-        ElseIf CType(called.MethodBase, MethodInfo).ReturnType.IsValueType And CType(called.MethodBase, MethodInfo).ReturnType IsNot GetType(Void) Then
-            result = Activator.CreateInstance(CType(called.MethodBase, MethodInfo).ReturnType)
+        ElseIf returned.IsValueType And returned IsNot GetType(Void) Then
+            result = Activator.CreateInstance(returned)
         End If
         Return New ReturnMessage(result, Nothing, 0, called.LogicalCallContext, called)
     End Function
