@@ -33,7 +33,8 @@ Public Class Node
     End Sub
 
     Private Sub New(ByVal page As Node, ByVal tag As String, ByVal source As String)
-        Me.New(page.Browser, page.Url, "")
+        Browser = page.Browser
+        Url = page.Url
         Me.Page = page
         Me.Tag = tag
         Me.Source = source
