@@ -434,6 +434,11 @@ Public Class Form1
             ' bracket's ")".
             While Exitwhile = False
                 Position1 = InStr(Position1, WxText, " (", CompareMethod.Binary) + 2
+                If Position1 = 2 Then
+                    ' No such bracket: the TAF search below starts at the end and finds none.
+                    Position3 = endPosition
+                    Exit While
+                End If
                 Position3 = InStr(Position1, WxText, ")", CompareMethod.Binary)
                 TempString = Mid(WxText, Position1, Position3 - Position1)
 
@@ -466,7 +471,7 @@ Public Class Form1
 
                     ' Exit startup loop when end of Superseded file reached (usually cancelled with subsq. new Active file)
                     If takeTAFcovered1 = False And InStr(CopyArea1, WxText, ")", _
-                        CompareMethod.Binary) - CopyArea1 = 4 And InStr(CopyArea1, Mid(WxText, CopyArea1, _
+                        CompareMethod.Binary) - CopyArea1 = 4 And InStr(1, Mid(WxText, CopyArea1, _
                         InStr(CopyArea1, WxText, ")", CompareMethod.Binary) - CopyArea1), _
                         " ", CompareMethod.Binary) = 0 And InStr(CopyArea1, WxText, Chr(10), CompareMethod.Binary) - _
                         InStr(CopyArea1, WxText, ")", CompareMethod.Binary) = 1 And Mid(WxText, CopyArea1, 1) = "Y" Then
@@ -507,7 +512,7 @@ Public Class Form1
 
             End While
 
-            WxFinalText = WxFinalText + Mid(WxText, CopyStartPosition, endPosition - CopyStartPosition)
+            WxFinalText = WxFinalText + Mid(WxText, CopyStartPosition, endPosition - CopyStartPosition + 1)
 
 
         Catch ex As Exception
@@ -534,6 +539,7 @@ Public Class Form1
         Try
             WebReq = System.Net.WebRequest.Create(URL)
             WebResp = WebReq.GetResponse()
+            WebResp.Close()
 
         Catch
             ' Any exception, including an HTTP error status raised by GetResponse, counts as

@@ -25,6 +25,11 @@ Public Class Form1Tests
         form.RemoveSupersededTAF_METAR()
 
         Assert.Equal((kept & rest).TrimEnd(), form.WxFinalText.TrimEnd())
+
+        ' A batch with no aerodrome section ends, and is kept whole.
+        form.WxText = "AREA 99 NOTAM" & vbLf & "C410/26 RWY 12 (EAST) CLOSED" & vbLf
+        Assert.True(Task.Run(AddressOf form.RemoveSupersededTAF_METAR).Wait(10000))
+        Assert.Equal(form.WxText.TrimEnd(), form.WxFinalText.TrimEnd())
     End Sub
 
     <Fact>
