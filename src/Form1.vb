@@ -1,7 +1,7 @@
 Public Class Form1
 
-    Public Browsa2 As Form2
-    Public Browsa3 As Form3
+    Public Browser2 As Form2
+    Public Browser3 As Form3
 
     Public Silent As Boolean
     Public AircraftID As String
@@ -20,8 +20,8 @@ Public Class Form1
     Public Rawstring As String
     Public RequestCounter As Integer
     Public RequestsRequired As Integer
-    Public WhoCallsBrowsa2 As String
-    Public WhoCallsBrowsa3 As String
+    Public WhoCallsBrowser2 As String
+    Public WhoCallsBrowser3 As String
     Public WxDocname As String
     Public WxFinalText As String
     Public WxRawDocname As String
@@ -100,14 +100,14 @@ Public Class Form1
             Label1.Text = "Logging on to NIS ..."
 
             ' Logon to NAIPS - code inside Sub WebBrowser1.DocumentCompleted handles the Logon
-            WhoCallsBrowsa2 = "NAIPSLogon"
+            WhoCallsBrowser2 = "NAIPSLogon"
             LogonAttempt = 1
 
             If URLAvailable(LogonURL) = True Then
-                Browsa2 = New Form2
+                Browser2 = New Form2
 
-                Browsa2.WebBrowser1.Url = New Uri(LogonURL)
-                Browsa2.Hide()
+                Browser2.WebBrowser1.Url = New Uri(LogonURL)
+                Browser2.Hide()
 
             Else
                 If Silent = False Then
@@ -215,7 +215,7 @@ Public Class Form1
             Dim col As HtmlElementCollection
             Dim ElementTag As String
 
-            col = Browsa2.WebBrowser1.Document.GetElementsByTagName("Input")
+            col = Browser2.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
                 ElementTag = ele.GetAttribute("name").ToString()
                 If ElementTag = "UserName" Then
@@ -223,7 +223,7 @@ Public Class Form1
                 End If
             Next
 
-            col = Browsa2.WebBrowser1.Document.GetElementsByTagName("Input")
+            col = Browser2.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
                 ElementTag = ele.GetAttribute("name").ToString()
                 If ElementTag = "Password" Then
@@ -233,9 +233,9 @@ Public Class Form1
 
             ' The state tag changes before Submit is clicked, so the page that the click loads is
             ' handled as the home page rather than as the logon page again.
-            WhoCallsBrowsa2 = "NAIPSHome"
+            WhoCallsBrowser2 = "NAIPSHome"
 
-            col = Me.Browsa2.WebBrowser1.Document.GetElementsByTagName("Input")
+            col = Me.Browser2.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
                 ' Every input whose value is "Submit" is clicked, not just the first.
                 If (ele.GetAttribute("value")).Equals("Submit") Then
@@ -263,14 +263,14 @@ Public Class Form1
         ' Incremented before the form is built so AutoCompleteAreaBriefing sees a 1-based batch
         ' number.
         RequestCounter = RequestCounter + 1
-        WhoCallsBrowsa3 = "NAIPSAreaBriefing"
+        WhoCallsBrowser3 = "NAIPSAreaBriefing"
 
         Try
-            Browsa3 = New Form3
+            Browser3 = New Form3
 
-            Browsa3.WebBrowser1.Url = New Uri(BriefingURL)
-            Browsa3.WebBrowser1.Refresh()
-            Browsa3.Hide()
+            Browser3.WebBrowser1.Url = New Uri(BriefingURL)
+            Browser3.WebBrowser1.Refresh()
+            Browser3.Hide()
 
         Catch ex As Exception
             If Silent = False Then
@@ -294,7 +294,7 @@ Public Class Form1
             Dim ElementTag As String
             iCounter = 0
 
-            col = Browsa3.WebBrowser1.Document.GetElementsByTagName("input")
+            col = Browser3.WebBrowser1.Document.GetElementsByTagName("input")
             For Each ele As HtmlElement In col
                 ElementTag = ele.GetAttribute("name").ToString()
                 ' iCounter caps each request at five fields. AreaCounter stops filling at the end
@@ -308,7 +308,7 @@ Public Class Form1
                 End If
             Next
 
-            col = Browsa3.WebBrowser1.Document.GetElementsByTagName("Input")
+            col = Browser3.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
                 ElementTag = ele.GetAttribute("name").ToString()
                 ' A new Form3 is created for every request, so the Notam input is clicked once on
@@ -319,9 +319,9 @@ Public Class Form1
             Next
 
             ' The results state must likewise be set before Submit triggers the next page load.
-            WhoCallsBrowsa3 = "NAIPSAreaBriefingResults"
+            WhoCallsBrowser3 = "NAIPSAreaBriefingResults"
 
-            col = Browsa3.WebBrowser1.Document.GetElementsByTagName("Input")
+            col = Browser3.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
                 If (ele.GetAttribute("value")).Equals("Submit") Then
                     ele.InvokeMember("click")
