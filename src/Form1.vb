@@ -217,7 +217,7 @@ Public Class Form1
 
             col = Browser2.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
-                ElementTag = ele.GetAttribute("name").ToString()
+                ElementTag = ele.GetAttribute("name")
                 If ElementTag = "UserName" Then
                     ele.SetAttribute("Value", NISUsername)
                 End If
@@ -225,7 +225,7 @@ Public Class Form1
 
             col = Browser2.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
-                ElementTag = ele.GetAttribute("name").ToString()
+                ElementTag = ele.GetAttribute("name")
                 If ElementTag = "Password" Then
                     ele.SetAttribute("Value", NISPassword)
                 End If
@@ -296,7 +296,7 @@ Public Class Form1
 
             col = Browser3.WebBrowser1.Document.GetElementsByTagName("input")
             For Each ele As HtmlElement In col
-                ElementTag = ele.GetAttribute("name").ToString()
+                ElementTag = ele.GetAttribute("name")
                 ' iCounter caps each request at five fields. AreaCounter stops filling at the end
                 ' of the list, so the seventh request leaves its fifth field untouched.
                 If Strings.Left(ElementTag, 12) = "BriefingArea" And iCounter < 5 And AreaCounter < WXAreas.Length Then
@@ -310,7 +310,7 @@ Public Class Form1
 
             col = Browser3.WebBrowser1.Document.GetElementsByTagName("Input")
             For Each ele As HtmlElement In col
-                ElementTag = ele.GetAttribute("name").ToString()
+                ElementTag = ele.GetAttribute("name")
                 ' A new Form3 is created for every request, so the Notam input is clicked once on
                 ' each fresh page.
                 If ElementTag = "Notam" Then
@@ -423,7 +423,6 @@ Public Class Form1
             Dim StartPosition As Integer = 1
             Dim CopyStartPosition As Integer = 1
             Dim TempString As String = ""
-            Dim CopyString As String
             Dim Position3 As Integer    ' end position of Status bracket
             Dim Exitwhile As Boolean = False
 
@@ -483,18 +482,15 @@ Public Class Form1
                 End While
 
                 While Not (Position1 > StartPosition Or Position1 = 0)
-                    Dim TAFcovered As Integer
                     nTAFs = nTAFs + 1
 
                     If nTAFs > 1 Then
                         ' Skip copy if first TAF (corresponds to last file extracted)
-                        TAFcovered = Position1
                         ' Copies from CopyStartPosition up to and including this TAF's position.
                         ' The next copy resumes after the following blank line, and the +2 steps
                         ' over both line feeds.
-                        CopyString = Mid(WxText, CopyStartPosition, TAFcovered - CopyStartPosition + 1)
-                        WxFinalText = WxFinalText + CopyString
-                        CopyStartPosition = InStr(TAFcovered, WxText, Chr(10) + Chr(10), CompareMethod.Binary) + 2
+                        WxFinalText = WxFinalText + Mid(WxText, CopyStartPosition, Position1 - CopyStartPosition + 1)
+                        CopyStartPosition = InStr(Position1, WxText, Chr(10) + Chr(10), CompareMethod.Binary) + 2
                     End If
 
                     ' From here on only "TAF" at the start of a line with four spaces of indent
